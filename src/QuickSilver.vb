@@ -41,7 +41,7 @@ Public Class QuickSilver
         ' changing this changes their strength.
         Interval = 10
 
-        Native.Function.Call("REQUEST_MODEL", New Parameter(0) {3721179128.0F})
+        Native.Function.Call("REQUEST_MODEL", New Parameter(0) {&HDDCCAFF8})
         Native.Function.Call("REQUEST_MODEL", New Parameter(0) {1862763509})
 
         ' A default is written only when the entry is empty, so values the user has set survive.
@@ -88,6 +88,7 @@ Public Class QuickSilver
                 Return
             End If
             Player.Model = New Model("Player")
+            Game.TimeScale = 1
             Player.Character.Task.ClearAllImmediately()
             msg("Niko!!!", 2000)
         End If
@@ -112,7 +113,7 @@ Public Class QuickSilver
 
             If Game.isGameKeyPressed(GameKey.Aim) = True AndAlso Player.Character.isRagdoll = False Then
                 If Game.isGameKeyPressed(GameKey.MoveForward) = True OrElse Game.isGameKeyPressed(GameKey.MoveLeft) = True OrElse Game.isGameKeyPressed(GameKey.MoveRight) = True Then
-                    Native.Function.Call("SET_CHAR_ALL_ANIMS_SPEED", New Parameter() {Player.Character, 10})
+                    Native.Function.Call("SET_CHAR_ALL_ANIMS_SPEED", New Parameter() {Player.Character, 10.0})
 
                     ' Only the horizontal part is scaled. For example, direction (0.6, 0.8, 0)
                     ' with Speed 8 gives a force of (4.8, 6.4, 0).
@@ -142,9 +143,9 @@ Public Class QuickSilver
                 End If
             End If
 
-            ' Slow motion lasts only while this key is held. Releasing it restores the rate and
-            ' animation speed to 1.
-            If Game.isKeyPressed(bTimeScale) Then
+            ' Slow motion lasts only while this key is held. Releasing it, or the mode turning off on
+            ' death, restores the rate and animation speed to 1.
+            If QuickSilverOn AndAlso Game.isKeyPressed(bTimeScale) Then
                 Game.TimeScale = TimeScale
                 Native.Function.Call("SET_CHAR_ALL_ANIMS_SPEED", New Parameter() {Player.Character, 5.0}) 'DO NOT REMOVE!
                 msg("TimeScale: " + TimeScale.ToString, 2000)

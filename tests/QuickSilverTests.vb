@@ -30,7 +30,7 @@ Public Class QuickSilverTests
     Public Sub LoadFillsEmptyEntriesAndKeepsUserValues()
         Dim script As QuickSilver = Start()
         Assert.Equal(10, script.Interval)
-        Assert.Equal({New Object() {3721179128.0F}, New Object() {1862763509}}, CallsOf("REQUEST_MODEL"))
+        Assert.Equal({New Object() {&HDDCCAFF8}, New Object() {1862763509}}, CallsOf("REQUEST_MODEL"))
         Dim saved As New SettingsFile(Path.GetFullPath("QuickSilver.ini"))
         Assert.Equal("M", saved.GetValueString("QuickSilver", "Main"))
         Assert.Equal({"8", "R", "E", "Q"}, {"Speed", "bTimeScale", "bTimeScaleIncrease", "bTimeScaleDecrease"}.Select(Function(n) saved.GetValueString(n, "General")))
@@ -74,6 +74,7 @@ Public Class QuickSilverTests
         Dim script As QuickSilver = StartOn()
         Dim ped As Ped = script.Player.Character
         ped.Health = 30
+        Game.KeysHeld.Add(Keys.R)
         script.RaiseTick()
         Assert.Equal(100, ped.MaxHealth)
         Assert.Equal(100, ped.Health)
@@ -83,6 +84,7 @@ Public Class QuickSilverTests
         ped.Health = 30
         script.RaiseTick()
         Assert.Equal(30, ped.Health)
+        Assert.Equal(1.0F, Game.TimeScale)
     End Sub
 
     <Fact>
@@ -101,7 +103,7 @@ Public Class QuickSilverTests
         script.RaiseTick()
         Assert.Equal({expected}, ped.Forces)
         Assert.True(ped.PreventRagdoll)
-        Assert.Equal(New Object() {ped, 10}, CallsOf("SET_CHAR_ALL_ANIMS_SPEED").First())
+        Assert.Equal(New Object() {ped, 10.0}, CallsOf("SET_CHAR_ALL_ANIMS_SPEED").First())
 
         ped.isInAir = True
         script.RaiseTick()
@@ -145,6 +147,11 @@ Public Class QuickSilverTests
         script.RaiseTick()
         Assert.Equal(1.0F, Game.TimeScale)
         Assert.Equal({New Object() {ped, 1.0}}, CallsOf("SET_CHAR_ALL_ANIMS_SPEED"))
+
+        Game.KeysHeld.Add(Keys.R)
+        script.RaiseTick()
+        script.RaiseKeyDown(Keys.M)
+        Assert.Equal(1.0F, Game.TimeScale)
     End Sub
 
 End Class
