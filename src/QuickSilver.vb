@@ -205,13 +205,13 @@ Public Class QuickSilver
         End If
     End Sub
 
-    Private Function Read_INI_String(ByVal opt As String, ByVal categoy As String, ByVal def As String) As String
+    Private Function Read_INI_String(ByVal opt As String, ByVal category As String, ByVal def As String) As String
         ' A missing or empty entry is filled with the default. The entry is then read again so the
         ' caller gets what the file now holds.
-        If ReadINI(opt, categoy, "") = "" Then
-            WriteINI(opt, categoy, def)
+        If ReadINI(opt, category, "") = "" Then
+            WriteINI(opt, category, def)
         End If
-        Return ReadINI(opt, categoy, def)
+        Return ReadINI(opt, category, def)
     End Function
 
 End Class
