@@ -41,8 +41,8 @@ Public Class QuickSilver
         ' changing this changes their strength.
         Interval = 10
 
-        Native.Function.Call("REQUEST_MODEL", New Parameter(0) {&HDDCCAFF8})
-        Native.Function.Call("REQUEST_MODEL", New Parameter(0) {1862763509})
+        Native.Function.Call("REQUEST_MODEL", New Parameter() {&HDDCCAFF8})
+        Native.Function.Call("REQUEST_MODEL", New Parameter() {1862763509})
 
         ' A default is written only when the entry is empty, so values the user has set survive.
         ' Save runs before the reads below so the file always holds every key.
@@ -69,7 +69,7 @@ Public Class QuickSilver
         Settings.Save()
 
         QuickSilverKey = Settings.GetValueKey("QuickSilver", "Main", System.Windows.Forms.Keys.M)
-        Speed = Settings.GetValueKey("Speed", "General", System.Windows.Forms.Keys.Back)
+        Speed = Settings.GetValueKey("Speed", "General", 8)
         bTimeScale = Settings.GetValueKey("bTimeScale", "General", System.Windows.Forms.Keys.R)
         bTimeScaleIncrease = Settings.GetValueKey("bTimeScaleIncrease", "General", System.Windows.Forms.Keys.E)
         bTimeScaleDecrease = Settings.GetValueKey("bTimeScaleDecrease", "General", System.Windows.Forms.Keys.Q)
@@ -179,7 +179,7 @@ Public Class QuickSilver
 
     Private Sub msg(ByVal sMsg As String, ByVal time As Integer)
         ' The time value is the on-screen duration in milliseconds.
-        Native.Function.Call("PRINT_STRING_WITH_LITERAL_STRING_NOW", New Parameter(3) {"STRING", sMsg, time, 1})
+        Native.Function.Call("PRINT_STRING_WITH_LITERAL_STRING_NOW", New Parameter() {"STRING", sMsg, time, 1})
     End Sub
 
     Private Function ReadINI(ByVal key_name As String, _
