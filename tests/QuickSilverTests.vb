@@ -1,6 +1,6 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-''' <summary>One test a job: each creates QuickSilver in a fresh folder and drives it as the host does.</summary>
+''' <summary>Each test creates QuickSilver in a fresh folder and drives it as the host does.</summary>
 Public Class QuickSilverTests
 
     ''' <summary>Creates the script in a new folder, with the given ini text there first.</summary>
